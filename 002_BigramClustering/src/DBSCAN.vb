@@ -5,9 +5,9 @@
 Public Class DBSCAN2
     Private mMinSim As Double
     Private mMinPts As Integer
-    Private mByteBigrams As List(Of ByteBigram)
+    Private mByteBigrams As List(Of nByteBigram)
     Private mClusterList As New List(Of BigramCluster)
-    Public Sub New(ByVal ByteBigrams As List(Of ByteBigram), ByVal MinSim As Double, ByVal MinPts As Integer)
+    Public Sub New(ByVal ByteBigrams As List(Of nByteBigram), ByVal MinSim As Double, ByVal MinPts As Integer)
         mByteBigrams = ByteBigrams
         mMinSim = MinSim
         mMinPts = MinPts
@@ -18,7 +18,7 @@ Public Class DBSCAN2
         ' index is not advanced after a cluster forms, because RemoveAt shifts the next point into
         ' the same slot.
         While index < mByteBigrams.Count - 1
-            Dim p As ByteBigram = mByteBigrams.Item(index)
+            Dim p As nByteBigram = mByteBigrams.Item(index)
             Dim Seeds As BigramCluster = Me.RegionQuery(p)
             If Seeds.Count >= mMinPts - 1 Then
                 ' The For bound is read once, so seeds appended inside the loop stay in the
@@ -30,7 +30,9 @@ Public Class DBSCAN2
                     Dim Result As BigramCluster = Me.RegionQuery(Seeds.Item(i))
                     If Result.Count > mMinPts - 1 Then
                         For j As Integer = 0 To Result.Count - 1
-                            Seeds.Add(Result.Item(j))
+                            If Result.Item(j) IsNot p AndAlso Not Seeds.Contains(Result.Item(j)) Then
+                                Seeds.Add(Result.Item(j))
+                            End If
                         Next
                     End If
                 Next
@@ -42,11 +44,11 @@ Public Class DBSCAN2
             End If
         End While
     End Sub
-    Private Function RegionQuery(ByVal p As ByteBigram) As BigramCluster
+    Private Function RegionQuery(ByVal p As nByteBigram) As BigramCluster
         Dim ret As New BigramCluster
         For i As Integer = 0 To mByteBigrams.Count - 1
-            Dim bg1 As ByteBigram = mByteBigrams.Item(i)
-            If p.GetSimilarity(bg1, mMinSim) > mMinSim Then
+            Dim bg1 As nByteBigram = mByteBigrams.Item(i)
+            If bg1 IsNot p AndAlso p.GetSimilarity(bg1, mMinSim) > mMinSim Then
                 ret.Add(bg1)
             End If
         Next
@@ -219,7 +221,7 @@ Public Class DBSCANC
     End Property
 End Class
 Public Class BigramCluster
-    Inherits List(Of ByteBigram)
+    Inherits List(Of nByteBigram)
 End Class
 Public Class EditCluster
     Inherits List(Of EditDistanceInCluster)

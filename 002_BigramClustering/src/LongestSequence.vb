@@ -9,7 +9,7 @@ Public Class LongestSequence
     ''' Must be assigned before the first GetSimilarity call. Keys are the two file names joined in
     ''' call order, so (a, b) and (b, a) are cached separately.
     ''' </summary>
-    Public Shared CachedSim As Dictionary(Of String, Long)
+    Public Shared CachedSim As Dictionary(Of String, Double)
     ''' <summary>
     ''' Block size in bytes for buffered comparison, cap on the hash array length, and cap on the
     ''' similarity reference size.

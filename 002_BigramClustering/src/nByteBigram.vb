@@ -33,7 +33,8 @@ Public Class nByteBigram
         ' One pass per 1,024-byte read; 2,500 bytes gives reads of 1,024, 1,024 and 452.
         For sb As Integer = 0 To (fs.Length - 1) \ 1024
             m = br.ReadBytes(1024)
-            ReDim mb(CInt(IIf(sb = 0, m.Length, m.Length + n - 2)))
+            ' The n - 1 bytes carried from the previous block stay in front of this one.
+            ReDim Preserve mb(CInt(IIf(sb = 0, m.Length - 1, m.Length + n - 2)))
             Array.Copy(m, 0, mb, IIf(sb = 0, 0, n - 1), m.Length)
             For p As Integer = 0 To mb.Length - n
                 bg = 0
@@ -44,7 +45,7 @@ Public Class nByteBigram
                 Next
                 AddByteGram(bg)
             Next
-            If sb > 0 Then
+            If sb < (fs.Length - 1) \ 1024 Then
                 Array.Copy(mb, mb.Length - n + 1, mb, 0, n - 1)
             End If
         Next
@@ -102,7 +103,7 @@ Public Class nByteBigram
     End Property
 End Class
 Public Structure ByteBigramInCluster
-    Public bg As ByteBigram
+    Public bg As nByteBigram
     Public ClId As Integer
 End Structure
 ''' <summary>
