@@ -13,6 +13,21 @@ Public Partial Class CReasonablesDownloadManager
     Implements IDownloadManager
 #Region " COM Registration "
 
+    ''' <summary>
+    ''' Makes Internet Explorer hand its downloads to this class.
+    ''' </summary>
+    <ComRegisterFunction()>
+    Public Shared Sub RegisterFunction(ByVal t As Type)
+        Registry.CurrentUser.CreateSubKey("Software\Microsoft\Internet Explorer").SetValue("DownloadUI", t.GUID.ToString("B"))
+    End Sub
+
+    <ComUnregisterFunction()>
+    Public Shared Sub UnregisterFunction(ByVal t As Type)
+        Using key As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Internet Explorer", True)
+            If key IsNot Nothing Then key.DeleteValue("DownloadUI", False)
+        End Using
+    End Sub
+
 
     Private Declare Auto Function FindWindow Lib "user32" ( _
         ByVal lpClassName As String, _
@@ -44,6 +59,28 @@ Public Partial Class CReasonablesDownloadManager
         Remove = &H2
     End Enum
     Const WM_COPYDATA As Integer = &H4A
+
+    ''' <summary>
+    ''' Hands the URL to the download manager's window and returns E_OK, or returns E_FAIL so that
+    ''' Internet Explorer downloads the file itself.
+    ''' </summary>
+    Public Function Download(ByVal pmk As IMoniker, ByVal pbc As IBindCtx, ByVal dwBindVerb As UInteger, ByVal grfBINDF As Integer, ByVal pBindInfo As IntPtr,
+                             ByVal pszHeaders As String, ByVal pszRedir As String, ByVal uiCP As UInteger) As Integer Implements IDownloadManager.Download
+        Dim url As String = Nothing
+        pmk.GetDisplayName(pbc, Nothing, url)
+        If CanDownload(url) = -1 Then
+            Return E_FAIL
+        End If
+        Dim hWnd As IntPtr = FindWindowEx(IntPtr.Zero, IntPtr.Zero, Nothing, Mid(MyGlobal.RSDFolder, InStrRev(MyGlobal.RSDFolder, "\") + 1))
+        If hWnd = IntPtr.Zero Then
+            Return E_FAIL
+        End If
+        Dim cds As COPYDATASTRUCT
+        cds.lpData = url
+        cds.cbData = url.Length + 1
+        SendMessage(hWnd.ToInt32(), WM_COPYDATA, 0, cds)
+        Return E_OK
+    End Function
 
     Private Shared Function CanDownload(ByVal url As String) As Long
 
