@@ -92,4 +92,18 @@ Public Class BigramClusteringTests
         Assert.Equal(1, New DBSCANC(keys, 0.5, 2, New BGCaching(files, 2)).Clustering())
         Assert.Equal({1, 1, DBSCANC.NOISE}, keys.Select(Function(k) k.ClId))
     End Sub
+
+    <Fact>
+    Public Sub NoisePoint_JoinsALaterClusterInDBSCANE_ButNotInDBSCANC()
+        ' A chain: the first file is near only the second, the second near both, the third near only the second.
+        Dim texts As String() = {"AAAAAAAAAA", "AAAAAAABBB", "AAAABBBBBB"}
+        Dim files As String() = texts.Select(Function(text, i) Write("chain" & i, text)).ToArray()
+        LongestSequence.CachedSim = New Dictionary(Of String, Double)
+        Dim edits As EditDistanceInCluster() = files.Select(Function(f) New EditDistanceInCluster With {.Filename = f, .Filesize = 10}).ToArray()
+        Assert.Equal(1, New DBSCANE(edits, 0.6, 3).Clustering())
+        Assert.Equal({1, 1, 1}, edits.Select(Function(e) e.ClId))
+        Dim keys As KeyInCluster() = {New KeyInCluster With {.key = 0}, New KeyInCluster With {.key = 1}, New KeyInCluster With {.key = 2}}
+        Assert.Equal(0, New DBSCANC(keys, 0.6, 3, New BGCaching(files, 2)).Clustering())
+        Assert.Equal({DBSCANC.NOISE, DBSCANC.NOISE, DBSCANC.NOISE}, keys.Select(Function(k) k.ClId))
+    End Sub
 End Class
