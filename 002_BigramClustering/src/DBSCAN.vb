@@ -15,8 +15,8 @@ Public Class DBSCAN2
     End Sub
     Public Sub Clustering()
         Dim index As Integer = 0
-        ' index is not advanced after a cluster forms, because RemoveAt shifts the next point into
-        ' the same slot.
+        ' After a cluster forms the scan starts again from the front, since points before index may
+        ' have joined it and shifted the rest.
         While index < mByteBigrams.Count - 1
             Dim p As nByteBigram = mByteBigrams.Item(index)
             Dim Seeds As BigramCluster = Me.RegionQuery(p)
@@ -32,13 +32,15 @@ Public Class DBSCAN2
                         For j As Integer = 0 To Result.Count - 1
                             If Result.Item(j) IsNot p AndAlso Not Seeds.Contains(Result.Item(j)) Then
                                 Seeds.Add(Result.Item(j))
+                                mByteBigrams.Remove(Result.Item(j))
                             End If
                         Next
                     End If
                 Next
                 Seeds.Add(p)
                 mClusterList.Add(Seeds)
-                mByteBigrams.RemoveAt(index)
+                mByteBigrams.Remove(p)
+                index = 0
             Else
                 index += 1
             End If

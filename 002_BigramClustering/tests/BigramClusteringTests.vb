@@ -74,6 +74,19 @@ Public Class BigramClusteringTests
     End Sub
 
     <Fact>
+    Public Sub DBSCAN2_OnAChain_PutsEachFileInOneClusterAtMost_AndRemovesOnlyClusteredFiles()
+        ' Each file is near only its neighbours in the chain.
+        Dim files As String() = {"AAAAAAAAAA", "AAAAAAABBB", "AAAABBBBBB", "ABBBBBBBBB"}.Select(Function(text, i) Write("link" & i, text)).ToArray()
+        For Each minPts As Integer In {2, 3}
+            Dim profiles As List(Of nByteBigram) = files.Select(Function(f) New nByteBigram(f, 2)).ToList()
+            Dim clusters As List(Of BigramCluster) = New DBSCAN2(profiles, 0.6, minPts).Clusters
+            Assert.Single(clusters)
+            Assert.Equal(files.Take(3), clusters(0).Select(Function(b) b.Path).OrderBy(Function(f) f))
+            Assert.Equal(files.Skip(3), profiles.Select(Function(b) b.Path))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub DBSCANE_ClustersNearDuplicates_AndLabelsADifferentFileNoise()
         LongestSequence.CachedSim = New Dictionary(Of String, Double)
         Dim edits(2) As EditDistanceInCluster
