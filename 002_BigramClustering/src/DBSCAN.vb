@@ -17,7 +17,7 @@ Public Class DBSCAN2
         Dim index As Integer = 0
         ' After a cluster forms the scan starts again from the front, since points before index may
         ' have joined it and shifted the rest.
-        While index < mByteBigrams.Count - 1
+        While index < mByteBigrams.Count
             Dim p As nByteBigram = mByteBigrams.Item(index)
             Dim Seeds As BigramCluster = Me.RegionQuery(p)
             If Seeds.Count >= mMinPts - 1 Then

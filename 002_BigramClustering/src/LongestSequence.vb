@@ -258,7 +258,8 @@ Public Class LongestSequence
             End If
             count += 1
         End While
-        dist *= count \ sampleRate + 1
+        ' Each sampled pair stands for the blocks up to the next sample.
+        dist = dist * count \ ((count - 1) \ sampleRate + 1)
         dist += Math.Max(fi1.Length, fi2.Length) - pos
         br1.Close()
         br2.Close()

@@ -70,8 +70,8 @@ Public Class nByteBigram
         Return GetSimilarity(b)
     End Function
     ''' <summary>
-    ''' Twice the shared count of each gram over the combined lengths less 2; shared minimums
-    ''' totalling 7 for files of 10 and 12 bytes give 14/20 = 0.7.
+    ''' Twice the shared count of each gram over the two gram counts, the combined lengths less
+    ''' 2(n - 1); for n = 2, shared minimums totalling 7 for files of 10 and 12 bytes give 14/20 = 0.7.
     ''' </summary>
     Public Function GetSimilarity(ByVal b As nByteBigram) As Double
         Dim Matches As Long
@@ -84,7 +84,7 @@ Public Class nByteBigram
             End Try
         Next
 
-        Return Matches / (mContentLength + b.mContentLength - 2)
+        Return Matches / (mContentLength + b.mContentLength - 2 * (n - 1))
     End Function
     Public ReadOnly Property Length() As Integer
         Get

@@ -61,6 +61,11 @@ Public Class BigramClusteringTests
         Dim catFile As New EditDistanceInCluster With {.Filename = Write("cat", Cat), .Filesize = Cat.Length}
         Assert.Equal(1 - 3 / Dog.Length, LongestSequence.GetSimilarity(dogFile, catFile), 10)
         Assert.Equal(1 - 3 / Dog.Length, LongestSequence.GetSimilarity(dogFile, catFile), 10)
+        ' Two 10,000-byte blocks, each 3,000 edits apart; only the first pair is sampled.
+        Dim plain As New EditDistanceInCluster With {.Filename = Write("plain", New String("a"c, 20000)), .Filesize = 20000}
+        Dim block As String = New String("b"c, 3000) & New String("a"c, 7000)
+        Dim edited As New EditDistanceInCluster With {.Filename = Write("edited", block & block), .Filesize = 20000}
+        Assert.Equal(1 - 6000 / 10000, LongestSequence.GetSimilarity(plain, edited), 10)
     End Sub
 
     <Fact>
@@ -84,6 +89,10 @@ Public Class BigramClusteringTests
             Assert.Equal(files.Take(3), clusters(0).Select(Function(b) b.Path).OrderBy(Function(f) f))
             Assert.Equal(files.Skip(3), profiles.Select(Function(b) b.Path))
         Next
+        ' The only core point stands last in the list.
+        Dim lastIsCore As List(Of nByteBigram) = {0, 2, 1}.Select(Function(i) New nByteBigram(files(i), 2)).ToList()
+        Assert.Equal(3, New DBSCAN2(lastIsCore, 0.6, 3).Clusters(0).Count)
+        Assert.Empty(lastIsCore)
     End Sub
 
     <Fact>
