@@ -5,7 +5,7 @@
 Module Program
     Sub Main(ByVal args() As String)
         Dim managerType As Type = GetType(CReasonablesDownloadManager)
-        managerType.GetMethods().First(Function(m) m.IsDefined(GetType(Runtime.InteropServices.ComRegisterFunctionAttribute), False)).Invoke(Nothing, {managerType})
+        CReasonablesDownloadManager.RegisterFunction(managerType)
         Dim clsid As New Guid(CStr(Registry.GetValue("HKEY_CURRENT_USER\Software\Microsoft\Internet Explorer", "DownloadUI", Nothing)))
         Dim manager As IDownloadManager = CType(Activator.CreateInstance(managerType.Assembly.GetTypes().First(Function(t) t.GUID = clsid)), IDownloadManager)
         For Each url As String In args
