@@ -139,7 +139,6 @@ Public Class LongestSequence
         Dim result() As Integer
         Dim buffer() As Byte
         Dim br As BinaryReader
-        Dim hash As Integer
         Dim content() As Byte
         Dim br2 As BinaryReader
         If fi.Length > Bsize Then
@@ -148,8 +147,7 @@ Public Class LongestSequence
             buffer = New Byte(blockSize) {}
             While position <= fi.Length
                 buffer = br.ReadBytes(blockSize)
-                hash = HashBuffer(buffer)
-                result(index) = hash
+                result(index) = HashBuffer(buffer)
                 position += blockSize
                 index += 1
             End While
@@ -161,8 +159,7 @@ Public Class LongestSequence
             ' VB array bounds are inclusive, so this holds one entry per byte plus one trailing 0.
             result = New Integer(content.Length) {}
             For index = 0 To content.Length - 1
-                ' Byte.GetHashCode returns the byte value, so entries are the raw bytes 0 to 255.
-                result(index) = content(index).GetHashCode()
+                result(index) = content(index)
             Next
             br2.Close()
             Return result
@@ -171,10 +168,10 @@ Public Class LongestSequence
     ''' <summary>
     ''' Order-insensitive sum: blocks with the same bytes in any order hash alike.
     ''' </summary>
-    Private Shared Function HashBuffer(ByVal stringbuffer() As Byte) As Integer
+    Private Shared Function HashBuffer(ByVal buffer() As Byte) As Integer
         Dim sum As Integer = 0
-        For i As Integer = 0 To stringbuffer.Length - 1
-            sum += stringbuffer(i)
+        For i As Integer = 0 To buffer.Length - 1
+            sum += buffer(i)
         Next
         Return sum
     End Function
