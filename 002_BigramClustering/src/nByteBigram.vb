@@ -41,7 +41,7 @@ Public Class nByteBigram
                 For i As Integer = 0 To n - 1                                  ' fetch nByteBigram from ByteStream
                     ' Bytes form a base-256 number with the first byte highest; for n = 2, bytes
                     ' 65 and 66 give 65*256+66 = 16706.
-                    bg += mb((p Mod mb.Length) + i) * 256 ^ (n - 1 - i)
+                    bg += mb(p + i) * 256 ^ (n - 1 - i)
                 Next
                 AddByteGram(bg)
             Next
