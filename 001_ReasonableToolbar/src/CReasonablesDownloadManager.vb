@@ -92,7 +92,7 @@ Public Partial Class CReasonablesDownloadManager
             End If
 
             Dim uri As New Uri(url)
-            Dim scheme As Object = uri.Scheme
+            Dim scheme As String = uri.Scheme
             Dim len As Long
 
             ' Get the length in bytes for FTP or HTTP queries
